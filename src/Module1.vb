@@ -31,7 +31,7 @@ Module Module1
         ''' <summary>
         ''' VBFixedArray(15) and ReDim(15) both mean indices 0 to 15, which is 16 bytes.
         ''' </summary>
-        <VBFixedArray(15)> Dim byEncryptKey() As Byte
+        <VBFixedArray(15), MarshalAs(UnmanagedType.ByValArray, SizeConst:=16)> Dim byEncryptKey() As Byte
         Public Sub Initialize()
             ' byEncryptKey is Nothing until Initialize is called.
             ReDim byEncryptKey(15)
