@@ -74,7 +74,6 @@ Module Module1
         Dim pbyPasswd As String
         pbyPasswd = "00000000"
         err = SKAPIInitialize()
-        ' pcd is written as it stands; nothing in this module fills in its fields.
         err = SKAPISetControlData(pidDevice, pbyPasswd, pcd)
         If (err <> 0) Then
             MsgBox("write ok", 0, "VB Demo")
